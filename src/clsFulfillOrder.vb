@@ -79,7 +79,7 @@ Friend Class clsFulfillOrder
 
                     If blnCommit Then
                         strUpdate = "UPDATE Products SET CommittedNow = CommittedNow + " _
-                                    & CByte(astrLineItems(bytLine, 1)) & "WHERE SKU = '" _
+                                    & CByte(astrLineItems(bytLine, 1)) & " WHERE SKU = '" _
                                     & Replace(CStr(astrLineItems(bytLine, 0)), "'", "''") & "'"
                         cnnProd.Execute(strUpdate, lngRecsAffected, CommandTypeEnum.adCmdText)
                         If Err.Number <> 0 Or lngRecsAffected <> 1 Then
