@@ -40,9 +40,10 @@ Public Class FulfillOrderTests
         Return astrItems
     End Function
 
-    Private Function Ship(Optional ByVal lngOrderID As Integer = 1001, Optional ByVal blnUPS As Boolean = False) As String
-        Return objFulfill.ShipItems(Server, Login, Pwd, Server, Login, Pwd, "bank", "merchant", "secret", "",
-                                    lngOrderID, "4111111111111111", blnUPS, False, False, False)
+    Private Function Ship(Optional ByVal lngOrderID As Integer = 1001, Optional ByVal blnUPS As Boolean = False,
+                          Optional ByVal blnRemoteWS As Boolean = False) As String
+        Return objFulfill.ShipItems(Server, Login, Pwd, Server, Login, Pwd, "localhost", "merchant", "secret", "",
+                                    lngOrderID, "4111111111111111", blnUPS, blnRemoteWS, blnRemoteWS, False)
     End Function
 
     <Fact>
@@ -101,12 +102,13 @@ Public Class FulfillOrderTests
     End Sub
 
     <Fact>
-    Public Sub ShipWithUpsChargeTakesTheFreightFromTheRateService()
+    Public Sub ShipWithUpsChargeOverTheRemoteServicesTakesTheFreightFromTheRateService()
         Environment.SetEnvironmentVariable("UPS_RATE_URL", UpsRateStandIn.Start())
         OmegaBankStandIn.Approve = True
-        Ship(blnUPS:=True)
+        Ship(blnUPS:=True, blnRemoteWS:=True)
         ' ZIP 73301 is zone 5: 6.50 + 0.35 * 5 * (weight + 1) for 2 and 18 pounds
         Assert.Equal("11.75 39.75", Query("SELECT GROUP_CONCAT(ShippingCharge ORDER BY InvoiceID SEPARATOR ' ') FROM IXVERA_Cust.Invoices"))
+        Assert.Equal("1", Query("SELECT COUNT(*) FROM BetaDist.Orders"))
     End Sub
 
     <Fact>
