@@ -15,7 +15,6 @@ Public Class FulfillOrderTests
         Loop
         Query(IO.File.ReadAllText(IO.Path.Combine(strDir, "src", "Schema.sql")) _
               & IO.File.ReadAllText(IO.Path.Combine(strDir, "stubs", "Sample.sql")))
-        OmegaBankStandIn.Approve = False
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
