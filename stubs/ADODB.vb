@@ -92,7 +92,7 @@ Namespace ADODB
     End Class
 
     Public Class Recordset
-        Private ReadOnly colNames As New List(Of String)
+        Friend ReadOnly Names As New List(Of String)
         Private ReadOnly rows As New List(Of Object())
         Private row As Integer
 
@@ -107,7 +107,7 @@ Namespace ADODB
 
         Friend Sub Load(ByVal rdr As MySqlDataReader)
             For col = 0 To rdr.FieldCount - 1
-                colNames.Add(rdr.GetName(col))
+                Names.Add(rdr.GetName(col))
             Next
             Do While rdr.Read()
                 Dim values(rdr.FieldCount - 1) As Object
@@ -116,12 +116,6 @@ Namespace ADODB
             Loop
             _State = ObjectStateEnum.adStateOpen
         End Sub
-
-        Friend ReadOnly Property Names As List(Of String)
-            Get
-                Return colNames
-            End Get
-        End Property
 
         Friend ReadOnly Property Value(ByVal col As Integer) As Object
             Get
