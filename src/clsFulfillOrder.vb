@@ -209,6 +209,7 @@ FulfillError:
                                 If Err.Number <> 0 And strStock(bytDist, 1) <> "NONE" Then
                                     strStock(bytDist, 1) = "NONE"
                                     strStock(bytDist, 2) = "ERROR: " & Err.Description
+                                    Err.Clear()
                                 End If
 
                                 .Close()

@@ -52,6 +52,12 @@ Public Class FulfillOrderTests
         Assert.Equal({"Yes", "No", "BETA", "No"}, {astrItems(0, 2), astrItems(1, 2), astrItems(2, 2), astrItems(3, 2)})
         Assert.Equal({"2.00", "12.00", "18.00", "9.00"}, {astrItems(0, 3), astrItems(1, 3), astrItems(2, 3), astrItems(3, 3)})
         Assert.Equal("2", Query("SELECT CommittedNow FROM IXVERA_Prod.Products WHERE SKU = 'HS-100'"))
+
+        ' ALPH's database can't be reached: BETA still answers
+        Query("UPDATE IXVERA_Prod.Distributors SET `Database` = 'NoSuchDist' WHERE DistID = 'ALPH'")
+        astrItems = Items("OUT-300", "1")
+        Assert.Equal(1S, objFulfill.CheckOrCommit(Server, Login, Pwd, astrItems, False, False, False, False))
+        Assert.Equal("BETA", astrItems(0, 2))
     End Sub
 
     <Fact>
