@@ -343,6 +343,7 @@ FulfillError:
         Dim decFreight(10) As Decimal
         Dim strTrackingID(10) As String
         Dim strShipTypeID(10) As String
+        Dim strDistIDs(10) As String
         Dim decCharge(10) As Decimal
         Dim lngIDs(10, 3) As Integer
         Dim blnComplete As Boolean = True
@@ -443,24 +444,28 @@ FulfillError:
                                     End If
 
                                     If strStatus = "41" Or strStatus = "42" Then
-                                        decSubtotal(bytInvoices) = decSubtotal(bytInvoices) _
+                                        bytInvoice = bytInvoices
+                                        If strStatus = "41" Then bytInvoice = bytInHouse
+                                        If strStatus = "42" And InStr(strDistList, CStr(.Fields("OrderFrom").Value)) > 0 Then _
+                                            bytInvoice = CByte(Split(Mid(strDistList, InStr(strDistList, CStr(.Fields("OrderFrom").Value))))(1))
+                                        decSubtotal(bytInvoice) = decSubtotal(bytInvoice) _
                                             + CShort(.Fields("Quantity").Value) * CDec(.Fields("UnitPrice").Value)
                                         If CBool(rstOrder.Fields("SalesTaxApplies").Value) Then
-                                            decSalesTax(bytInvoices) = Math.Round(0.06D * decSubtotal(bytInvoices), 2)
+                                            decSalesTax(bytInvoice) = Math.Round(0.06D * decSubtotal(bytInvoice), 2)
                                         Else
-                                            decSalesTax(bytInvoices) = 0
+                                            decSalesTax(bytInvoice) = 0
                                         End If
-                                        decFreight(bytInvoices) = decFreight(bytInvoices) _
+                                        decFreight(bytInvoice) = decFreight(bytInvoice) _
                                             + GetItemFreight(CStr(rstCust.Fields("ZIPCode").Value), _
                                                              CSng(rstProd.Fields("ShipWeight").Value), blnGetUPSCharge)
                                         Randomize()
                                         If CShort(rstProd.Fields("ShipWeight").Value) > 50 Then
-                                            strShipTypeID(bytInvoices) = "33"
-                                            strTrackingID(bytInvoices) = strTrackingID(bytInvoices) _
+                                            strShipTypeID(bytInvoice) = "33"
+                                            strTrackingID(bytInvoice) = strTrackingID(bytInvoice) _
                                                 & CInt(10000000 * Rnd()) & " "
                                         Else
-                                            strShipTypeID(bytInvoices) = "11"
-                                            strTrackingID(bytInvoices) = strTrackingID(bytInvoices) & "1Z" _
+                                            strShipTypeID(bytInvoice) = "11"
+                                            strTrackingID(bytInvoice) = strTrackingID(bytInvoice) & "1Z" _
                                                 & CInt(10000000 * Rnd()) & " "
                                         End If
                                     End If
@@ -496,6 +501,7 @@ FulfillError:
                                                 Else
                                                     lngPurchID = CInt(rstPO.Fields(0).Value)
                                                     lngIDs(bytInvoices, 1) = lngPurchID
+                                                    strDistIDs(bytInvoices) = strDistID
                                                     strSQL = "INSERT POLineItems VALUES(" & lngPurchID & ", 1, " _
                                                              & CStr(.Fields("Quantity").Value) & ", '" _
                                                              & Replace(CStr(.Fields("SKU").Value), "'", "''") & "', " _
@@ -680,7 +686,7 @@ FulfillError:
                                                 strSQL = "SELECT * FROM Invoices WHERE InvoiceID = " & lngInvoiceID
                                                 rstInvoice = cnnCust.Execute(strSQL, , CommandTypeEnum.adCmdText)
                                                 strInvoice = SerializeCustInvoice(lngInvoiceID, lngOrderID, cnnCust, _
-                                                    cnnProd, rstInvoice, rstCust, rstShipTo, strDistID)
+                                                    cnnProd, rstInvoice, rstCust, rstShipTo, strDistIDs(bytInvoice))
                                                 If InStr(strInvoice, "Error:") = 0 Then
                                                     strInvoice = Replace(strInvoice, "'", "''")
                                                     strSQL = "UPDATE PurchaseOrders SET CustInvoice = '" & strInvoice _

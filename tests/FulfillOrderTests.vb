@@ -107,6 +107,21 @@ Public Class FulfillOrderTests
     End Sub
 
     <Fact>
+    Public Sub ShipPaidPutsEachItemOnTheInvoiceOfItsSource()
+        ' HS-200 in house after BETA's item, then an item from GAMM and a second one from BETA
+        Query("UPDATE IXVERA_Cust.LineItems SET StatusID = 31 WHERE ItemID = 3; INSERT INTO IXVERA_Cust.LineItems VALUES " _
+              & "(1001, 4, 1, 'OUT-400', '', 60.00, 31, 1, 'GAMM'), (1001, 5, 1, 'OUT-300', '', 120.00, 31, 1, 'BETA')")
+        OmegaBankStandIn.Approve = True
+        Assert.Equal("3 invoices  issued for $483.18; card charged (order complete)", Ship())
+        Assert.Equal("7.00 7.68 18.00 14.40 4.50 3.60", Query("SELECT GROUP_CONCAT(ShippingCharge, ' ', SalesTax " _
+            & "ORDER BY InvoiceID SEPARATOR ' ') FROM IXVERA_Cust.Invoices"))
+        Dim strBeta = Query("SELECT CustInvoice FROM IXVERA_Prod.PurchaseOrders WHERE DistID = 'BETA'")
+        Assert.Contains("Ceiling fan", strBeta)
+        Assert.DoesNotContain("Wall fan", strBeta)
+        Assert.Contains("Wall fan", Query("SELECT CustInvoice FROM IXVERA_Prod.PurchaseOrders WHERE DistID = 'GAMM'"))
+    End Sub
+
+    <Fact>
     Public Sub ShipWithUpsChargeOverTheRemoteServicesTakesTheFreightFromTheRateService()
         Environment.SetEnvironmentVariable("UPS_RATE_URL", UpsRateStandIn.Start())
         OmegaBankStandIn.Approve = True
