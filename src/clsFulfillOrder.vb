@@ -717,7 +717,7 @@ ShipError:
             intStatus = objUpdateOrder.UpdateOrderStatus(strCustServer, strCustUser, strCustPwd, lngOrderID, 99, _
                                                          lngOrderID & " " & strError, 0)
             ShipItems = "Error: Can't generate invoice " & strError & " (transaction rolled back)"
-        ElseIf bytInvoices > 0 Then
+        ElseIf bytInvoices > 0 And Len(ShipItems) = 0 Then
             If bytInvoices > 1 Then
                 ShipItems = bytInvoices & " invoices "
             Else

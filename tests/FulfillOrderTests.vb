@@ -40,9 +40,9 @@ Public Class FulfillOrderTests
     End Function
 
     Private Function Ship(Optional ByVal lngOrderID As Integer = 1001, Optional ByVal blnUPS As Boolean = False,
-                          Optional ByVal blnRemoteWS As Boolean = False) As String
+                          Optional ByVal blnRemoteWS As Boolean = False, Optional ByVal strCard As String = "4111111111111111") As String
         Return objFulfill.ShipItems(Server, Login, Pwd, Server, Login, Pwd, "localhost", "merchant", "secret", "",
-                                    lngOrderID, "4111111111111111", blnUPS, blnRemoteWS, blnRemoteWS, False)
+                                    lngOrderID, strCard, blnUPS, blnRemoteWS, blnRemoteWS, False)
     End Function
 
     <Fact>
@@ -119,6 +119,13 @@ Public Class FulfillOrderTests
         Assert.Contains("Ceiling fan", strBeta)
         Assert.DoesNotContain("Wall fan", strBeta)
         Assert.Contains("Wall fan", Query("SELECT CustInvoice FROM IXVERA_Prod.PurchaseOrders WHERE DistID = 'GAMM'"))
+    End Sub
+
+    <Fact>
+    Public Sub ShipWithACardTheBankRejectsReturnsTheBankError()
+        OmegaBankStandIn.Approve = True
+        Assert.Equal("Error: invalid card number ", Ship(strCard:="4111"))
+        Assert.Equal("0", Query("SELECT COUNT(*) FROM IXVERA_Cust.Invoices"))
     End Sub
 
     <Fact>
