@@ -788,7 +788,7 @@ ShipError:
         If Val(strCharge) > 0 Then
             decCharge = CDec(Val(strCharge))
         Else
-            decCharge = -1
+            decCharge = CDec(0.5 * sngWeight)
         End If
 
 FreightError:

@@ -128,13 +128,13 @@ Public Class FulfillOrderTests
         Assert.Equal("0", Query("SELECT COUNT(*) FROM IXVERA_Cust.Invoices"))
     End Sub
 
-    <Fact>
-    Public Sub ShipWithUpsChargeOverTheRemoteServicesTakesTheFreightFromTheRateService()
-        Environment.SetEnvironmentVariable("UPS_RATE_URL", UpsRateStandIn.Start())
+    <Theory, InlineData(True), InlineData(False)>
+    Public Sub ShipWithUpsChargeOverTheRemoteServicesTakesTheFreightFromTheRateService(ByVal blnServiceUp As Boolean)
+        Environment.SetEnvironmentVariable("UPS_RATE_URL", If(blnServiceUp, UpsRateStandIn.Start(), Nothing))
         OmegaBankStandIn.Approve = True
         Ship(blnUPS:=True, blnRemoteWS:=True)
-        ' ZIP 73301 is zone 5: 6.50 + 0.35 * 5 * (weight + 1) for 2 and 18 pounds
-        Assert.Equal("11.75 39.75", Query("SELECT GROUP_CONCAT(ShippingCharge ORDER BY InvoiceID SEPARATOR ' ') FROM IXVERA_Cust.Invoices"))
+        ' ZIP 73301 is zone 5: 6.50 + 0.35 * 5 * (weight + 1) for 2 and 18 pounds; without the service, 0.50 a pound
+        Assert.Equal(If(blnServiceUp, "11.75 39.75", "1.00 9.00"), Query("SELECT GROUP_CONCAT(ShippingCharge ORDER BY InvoiceID SEPARATOR ' ') FROM IXVERA_Cust.Invoices"))
         Assert.Equal("1", Query("SELECT COUNT(*) FROM BetaDist.Orders"))
     End Sub
 
