@@ -491,6 +491,8 @@ FulfillError:
                                             cnnPO.Execute(strSQL, lngRecsAffected, CommandTypeEnum.adCmdText)
                                             If lngRecsAffected = 0 Then
                                                 cnnPO.RollbackTrans()
+                                                strSQL = "UPDATE LineItems SET StatusID = 99 "
+                                                strStatus = "99"
                                             Else
                                                 strSQL = "SELECT @@identity"
                                                 rstPO = cnnPO.Execute(strSQL, , CommandTypeEnum.adCmdText)
@@ -555,6 +557,9 @@ FulfillError:
                                                 End If
                                             End If
                                         End If
+                                        strSQL = strSQL & "WHERE OrderID = " & lngOrderID & " AND ItemID = " _
+                                                 & CStr(.Fields("ItemID").Value)
+                                        cnnCust.Execute(strSQL, lngRecsAffected, CommandTypeEnum.adCmdText)
                                     End If
                                     .MoveNext()
                                 Loop
