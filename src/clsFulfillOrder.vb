@@ -660,7 +660,7 @@ FulfillError:
                                                     rstInvoice = cnnInvoice.Execute(strSQL, lngRecsAffected, CommandTypeEnum.adCmdText)
                                                     If rstInvoice.EOF Then
                                                         cnnInvoice.RollbackTrans()
-                                                        strError = "Couldn't obtain InvoiceID for invoice " & bytInvoices
+                                                        strError = "Couldn't obtain InvoiceID for invoice " & bytInvoice
                                                         GoTo ShipError
                                                     End If
                                                     lngInvoiceID = CInt(rstInvoice.Fields(0).Value)
@@ -671,13 +671,13 @@ FulfillError:
                                                     cnnInvoice.Execute(strSQL, lngRecsAffected, CommandTypeEnum.adCmdText)
                                                     If lngRecsAffected <> 1 Then
                                                         cnnInvoice.RollbackTrans()
-                                                        strError = "Couldn't add OrdersInvoices record for invoice " & bytInvoices
+                                                        strError = "Couldn't add OrdersInvoices record for invoice " & bytInvoice
                                                         GoTo ShipError
                                                     End If
                                                     rstInvoice.Close()
                                                 Else
                                                     cnnInvoice.RollbackTrans()
-                                                    strError = "Couldn't add invoice " & bytInvoices
+                                                    strError = "Couldn't add invoice " & bytInvoice
                                                     GoTo ShipError
                                                 End If
                                             Next bytInvoice
@@ -1079,18 +1079,17 @@ FreightError:
                 ' and send them the XML PO.
                 Select Case strDist
                     Case "AlphaDist"
-                        objExtObject.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
-                                                blnUseWS)
+                        strPO2 = objExtObject.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
+                                                         blnUseWS)
                     Case "BetaDist"
-                        objExtBeta.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
-                                              blnUseWS)
+                        strPO2 = objExtBeta.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
+                                                       blnUseWS)
                     Case "GammaDist"
-                        objExtGamma.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
-                                               blnUseWS)
+                        strPO2 = objExtGamma.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
+                                                        blnUseWS)
                 End Select
 
                 If blnUseWS Then
-                    strPO2 = strPurchOrder
                     If Err.Number = 0 And Len(strTranResult) = 0 Then
                         .loadXML(strPO2)
                         If .parseError.errorCode = 0 Then

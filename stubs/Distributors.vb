@@ -22,13 +22,14 @@ Public MustInherit Class DistributorStandIn
         Return "SKU=" & strSKU & " InStock=" & intStock
     End Function
 
-    ' Stores the purchase order and answers with its number
+    ' Stores the purchase order and answers with its number: in XML, an OrderID element, for a web service
     Public Function PlaceOrder(ByVal strServer As String, ByVal strDatabase As String, ByVal strUser As String,
                                ByVal strPwd As String, ByVal strPurchOrder As String, ByVal blnUseWS As Boolean) As String
         Using cnn = Connect(strServer, strDatabase, strUser, strPwd),
               cmd As New MySqlCommand("INSERT INTO Orders (PurchaseOrder) VALUES (@po)", cnn)
             cmd.Parameters.AddWithValue("@po", strPurchOrder)
             cmd.ExecuteNonQuery()
+            If blnUseWS Then Return "<OrderReceived><OrderID>" & cmd.LastInsertedId & "</OrderID></OrderReceived>"
             Return CStr(cmd.LastInsertedId)
         End Using
     End Function
