@@ -109,11 +109,11 @@ FulfillError:
 
     Private Function GetDistInventory(ByVal strProdServer As String, ByVal strProdUser As String, _
        ByVal strProdPwd As String, ByVal strSKU As String, ByVal bytQuan As Byte, _
-       ByVal blnUseWS As Boolean, ByVal blnUseMiralix As Boolean, _
+       ByVal blnUseWS As Boolean, ByVal blnUseMiraLix As Boolean, _
        ByVal blnUseCom As Boolean) As String
 
         Dim objAlphaDist As New AlphaDist.clsAlphaDist
-        Dim objExtObject As Object
+        Dim objExtAlpha As Object
         Dim objBetaDist As New BetaDist.clsBetaDist
         Dim objExtBeta As Object
         Dim objGammaDist As New GammaDist.clsGammaDist
@@ -129,7 +129,7 @@ FulfillError:
         Dim rstProd As New Recordset, rstBrandDist As New Recordset, rstDist As New Recordset
         Dim strCnnProd As String, strSQL As String, strInStock As String
         Dim xdocSoapResult As New MSXML2.DOMDocument40
-        Dim xnlsError As MSXML2.IXMLDOMNodeList
+        Dim xnlsStock As MSXML2.IXMLDOMNodeList
         Dim xnd As MSXML2.IXMLDOMNode
         Dim bytLine As Byte, bytDist As Byte
         Dim strStock(3, 2) As String
@@ -137,17 +137,17 @@ FulfillError:
         On Error Resume Next
 
         If blnUseWS Then
-            If blnUseMiralix Then
-                objExtObject = objAlphaDistRem
+            If blnUseMiraLix Then
+                objExtAlpha = objAlphaDistRem
                 objExtBeta = objBetaDistRem
                 objExtGamma = objGammaDistRem
             Else
-                objExtObject = objAlphaDistWS
+                objExtAlpha = objAlphaDistWS
                 objExtBeta = objBetaDistWS
                 objExtGamma = objGammaDistWS
             End If
         Else
-            objExtObject = objAlphaDist
+            objExtAlpha = objAlphaDist
             objExtBeta = objBetaDist
             objExtGamma = objGammaDist
         End If
@@ -192,7 +192,7 @@ FulfillError:
                                         ' The following three lines call the appropriate Stock-checking function
                                         ' CStr converts the field values to strings
                                         Case "ALPH"
-                                            strStock(bytDist, 2) = objExtObject.CheckStock(CStr(.Fields(2).Value), _
+                                            strStock(bytDist, 2) = objExtAlpha.CheckStock(CStr(.Fields(2).Value), _
                                                 CStr(.Fields(3).Value), CStr(.Fields(4).Value), CStr(.Fields(5).Value), strSKU, _
                                                 blnUseWS)
                                         Case "BETA"
@@ -227,9 +227,9 @@ FulfillError:
                                         .loadXML(strStock(bytLine, 2))
                                         If .parseError.errorCode = 0 Then
                                             ' Find the XML element with the quantity in stock
-                                            xnlsError = .getElementsByTagName("QuantityInStock")
-                                            If xnlsError.length > 0 Then
-                                                xnd = xnlsError.item(0)
+                                            xnlsStock = .getElementsByTagName("QuantityInStock")
+                                            If xnlsStock.length > 0 Then
+                                                xnd = xnlsStock.item(0)
                                                 strStock(bytLine, 0) = xnd.text
                                             End If
                                         End If
@@ -929,7 +929,7 @@ FreightError:
         Dim objBetaDistRem As New BetaWSRem.BetaDist
         Dim objGammaDistWS As New GammaWS.GammaDist
         Dim objGammaDistRem As New GammaWSRem.GammaDist
-        Dim objExtObject As Object
+        Dim objExtAlpha As Object
         Dim objExtBeta As Object
         Dim objExtGamma As Object
 
@@ -937,22 +937,22 @@ FreightError:
 
         Dim strCnnProd As String, strSQL As String, strTranResult As String
 
-        Dim strDistID As String, strDistName As String, strDist As String
-        Dim strUser As String, strPwd As String, strPO2 As String, strPurchOrder As String
+        Dim strServer As String, strUser As String, strDist As String
+        Dim strOrderWS As String, strPwd As String, strReply As String, strPurchOrder As String
 
         On Error Resume Next
         If blnUseWS Then
             If blnUseMiraLix Then
-                objExtObject = objAlphaDistRem
+                objExtAlpha = objAlphaDistRem
                 objExtBeta = objBetaDistRem
                 objExtGamma = objGammaDistRem
             Else
-                objExtObject = objAlphaDistWS
+                objExtAlpha = objAlphaDistWS
                 objExtBeta = objBetaDistWS
                 objExtGamma = objGammaDistWS
             End If
         Else
-            objExtObject = objAlphaDist
+            objExtAlpha = objAlphaDist
             objExtBeta = objBetaDist
             objExtGamma = objGammaDist
         End If
@@ -976,11 +976,11 @@ FreightError:
                     strTranResult = "Error: Can't find distributor code " & CStr(rstPO.Fields(2).Value)
                 Else
                     With rstDist
-                        strDistID = .Fields(0).Value
+                        strServer = .Fields(0).Value
                         strDist = .Fields(1).Value
-                        strDistName = .Fields(2).Value
+                        strUser = .Fields(2).Value
                         strPwd = .Fields(3).Value
-                        strUser = .Fields(4).Value
+                        strOrderWS = .Fields(4).Value
                     End With
 
                     strSQL = "SELECT * FROM POLineItems WHERE PurchID = " & lngPurchID
@@ -1079,21 +1079,21 @@ FreightError:
                 ' and send them the XML PO.
                 Select Case strDist
                     Case "AlphaDist"
-                        strPO2 = objExtObject.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
-                                                         blnUseWS)
+                        strReply = objExtAlpha.PlaceOrder(strServer, strDist, strUser, strPwd, strPurchOrder, _
+                                                          blnUseWS)
                     Case "BetaDist"
-                        strPO2 = objExtBeta.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
-                                                       blnUseWS)
+                        strReply = objExtBeta.PlaceOrder(strServer, strDist, strUser, strPwd, strPurchOrder, _
+                                                         blnUseWS)
                     Case "GammaDist"
-                        strPO2 = objExtGamma.PlaceOrder(strDistID, strDist, strDistName, strPwd, strPurchOrder, _
-                                                        blnUseWS)
+                        strReply = objExtGamma.PlaceOrder(strServer, strDist, strUser, strPwd, strPurchOrder, _
+                                                          blnUseWS)
                 End Select
 
                 If blnUseWS Then
                     If Err.Number = 0 And Len(strTranResult) = 0 Then
-                        .loadXML(strPO2)
+                        .loadXML(strReply)
                         If .parseError.errorCode = 0 Then
-                            strTranResult = strPO2
+                            strTranResult = strReply
                         Else
                             strTranResult = "Error: Parse error '" & .parseError.reason & _
                                             "' in response document from " & strDist & "."
@@ -1103,7 +1103,7 @@ FreightError:
                     End If
                 Else
                     If Err.Number = 0 Then
-                        strTranResult = strPO2
+                        strTranResult = strReply
                     Else
                         strTranResult = "ERROR: " & Err.Description
                     End If
