@@ -30,7 +30,6 @@ Friend Class clsFulfillOrder
         Dim intStock As Short
         Dim strCnnProd As String, strSelect As String, strSQL As String, strUpdate As String
         Dim rstProd As New Recordset
-        Dim cnnProdTran As Connection
 
         Dim ocxOmegaBank As New MSSOAPLib.SoapClient ' the SOAP object
 
@@ -44,12 +43,11 @@ Friend Class clsFulfillOrder
 
         If Err.Number <> 0 Then CheckOrCommit = -1
 
-        cnnProdTran = cnnProd
-        If blnCommit Then cnnProdTran.BeginTrans()
+        If blnCommit Then cnnProd.BeginTrans()
 
         For bytLine = 0 To CByte(UBound(astrLineItems, 1) - 1)
             strSQL = strSelect & Replace(CStr(astrLineItems(bytLine, 0)), "'", "''") & "'"
-            rstProd = cnnProdTran.Execute(strSQL, , CommandTypeEnum.adCmdText)
+            rstProd = cnnProd.Execute(strSQL, , CommandTypeEnum.adCmdText)
             If Err.Number <> 0 Then
                 CheckOrCommit = -1
                 GoTo FulfillError
@@ -94,8 +92,7 @@ Friend Class clsFulfillOrder
             End With
         Next
 
-        If blnCommit Then cnnProdTran.CommitTrans()
-        cnnProdTran = Nothing
+        If blnCommit Then cnnProd.CommitTrans()
         CheckOrCommit = bytLine
 FulfillError:
         With rstProd
@@ -322,7 +319,6 @@ FulfillError:
         Dim strSQL As String, strStatus As String, strTransID As String, strInvoice As String
         Dim strCnnProd As String, strNetServerName As String
         Dim objUpdateOrder As clsUpdateOrder
-        Dim cnnOrder As Connection
 
         Dim cnnCust As New Connection
         Dim cnnProd As New Connection
@@ -363,9 +359,8 @@ FulfillError:
         If Err.Number <> 0 Then
             strError = "Can't open connections"
         Else
-            cnnOrder = cnnCust
             strSQL = "SELECT * FROM Orders WHERE OrderID = " & lngOrderID
-            rstOrder = cnnOrder.Execute(strSQL, , CommandTypeEnum.adCmdText)
+            rstOrder = cnnCust.Execute(strSQL, , CommandTypeEnum.adCmdText)
             If rstOrder.EOF Then
                 strError = "Order not found"
             ElseIf IsDBNull(rstOrder.Fields("CCTransactionID").Value) Then
@@ -373,22 +368,21 @@ FulfillError:
             Else
                 lngTransID = CInt(rstOrder.Fields("CCTransactionID").Value)
                 strSQL = "SELECT * FROM LineItems WHERE OrderID = " & lngOrderID
-                rstLineItems = cnnOrder.Execute(strSQL, , CommandTypeEnum.adCmdText)
+                rstLineItems = cnnCust.Execute(strSQL, , CommandTypeEnum.adCmdText)
                 If rstLineItems.EOF Then
                     strError = "No line items found"
                 Else
                     strSQL = "SELECT * FROM Customers WHERE CustID = " & CStr(rstOrder.Fields("CustID").Value)
-                    rstCust = cnnOrder.Execute(strSQL, , CommandTypeEnum.adCmdText)
+                    rstCust = cnnCust.Execute(strSQL, , CommandTypeEnum.adCmdText)
                     If rstCust.EOF Then
                         strError = "No customer record found"
                     Else
                         strSQL = "SELECT * FROM ShipAddresses WHERE CustID = " & CStr(rstOrder.Fields("CustID").Value) _
                                  & " AND ShipToID = " & CStr(rstOrder.Fields("ShipToID").Value)
-                        rstShipTo = cnnOrder.Execute(strSQL, , CommandTypeEnum.adCmdText)
+                        rstShipTo = cnnCust.Execute(strSQL, , CommandTypeEnum.adCmdText)
                         If rstShipTo.EOF Then
                             strError = "No customer shipping address record found"
                         Else
-                            cnnOrder = Nothing
                             bytInvoices = 0
                             bytInHouse = 0
                             With rstLineItems
@@ -698,7 +692,6 @@ FulfillError:
                                                              & "' WHERE PurchID = " & lngPurchID
                                                     cnnProd.Execute(strSQL, lngRecsAffected, CommandTypeEnum.adCmdText)
                                                     If lngRecsAffected = 1 Then
-                                                        strInvoice = ""
                                                         strInvoice = SendPurchaseOrder(strProdServer, strProdUser, strProdPwd, _
                                                             lngPurchID, blnUseWS, blnUseMiraLix, blnUseCom)
                                                     End If
