@@ -45,7 +45,7 @@ Friend Class clsFulfillOrder
 
         If blnCommit Then cnnProd.BeginTrans()
 
-        For bytLine = 0 To CByte(UBound(astrLineItems, 1) - 1)
+        For bytLine = 0 To UBound(astrLineItems, 1) - 1
             strSQL = strSelect & Replace(CStr(astrLineItems(bytLine, 0)), "'", "''") & "'"
             rstProd = cnnProd.Execute(strSQL, , CommandTypeEnum.adCmdText)
             If Err.Number <> 0 Then
@@ -985,7 +985,7 @@ FreightError:
                         With rstPO
                             strPurchOrder = "<PurchaseOrder>" & vbCrLf & _
                                             "   <Header>" & vbCrLf
-                            For intCol = 0 To CShort(.Fields.Count) - 2
+                            For intCol = 0 To .Fields.Count - 2
                                 If intCol < 2 Or intCol = 3 Or intCol = 5 _
                                         Or intCol > 10 Then
                                     strPurchOrder = strPurchOrder & _
@@ -1038,7 +1038,7 @@ FreightError:
                             With rstLineItems
                                 Do While Not .EOF
                                     strPurchOrder = strPurchOrder & Space(6) & "<Item>" & vbCrLf
-                                    For intCol = 1 To CShort(.Fields.Count) - 1
+                                    For intCol = 1 To .Fields.Count - 1
                                         strPurchOrder = strPurchOrder & Space(9) & "<" _
                                                    & .Fields(intCol).Name & ">" _
                                                    & CStr(.Fields(intCol).Value) & "</" _
